@@ -12,7 +12,7 @@ Public Class CEncryption
     ' Demonstates the usage of Microsoft's AES/Rijndael implementation from the .NET framework
     '==============================================================================================
     Private Const mstrPASSPHRASE As String = "AJMn54vdWlpfiEqc85Q1nnLzdOp"        ' can be any string
-    Private Const mstrSALT_VALUE As String = "jdifwherjss"        ' can be any string
+    Private Const mstrSALT_VALUE As String = "jdifwherjss"        ' can be any string of 8 bytes or more
     Private Const mstrHASH_ALGORITHM As String = "MD5"           ' can be "MD5"
     Private Const mintPASSWORD_ITERATIONS As Integer = 1              ' can be any number
     Private Const mstrINIT_VECTOR As String = "H6H6f8J2k6V1J9J5"        ' must be 16 bytes
@@ -50,20 +50,21 @@ ErrorHandler:
         Exit Function
 ErrorHandler:
         Debug.Print(Err.Number & ": " & Err.Description)
-        Resume Next
+        Throw Err.GetException()
     End Function
 
     Public Overloads Function Decrypt(ByVal strStringToDecrypt As String, ByVal strPassphrase As String) As String Implements ICEncryption.Decrypt
         On Error GoTo ErrorHandler
 
-        Decrypt = Decrypt(strStringToDecrypt)
+        Decrypt = mobjRijndaelEncryption.Decrypt(strStringToDecrypt, strPassphrase, mstrSALT_VALUE,
+                               mstrHASH_ALGORITHM, mintPASSWORD_ITERATIONS, mstrINIT_VECTOR, mintKEY_SIZE)
 
         On Error Resume Next
 
         Exit Function
 ErrorHandler:
         Debug.Print(Err.Number & ": " & Err.Description)
-        Resume Next
+        Throw Err.GetException()
 
 
     End Function
@@ -85,7 +86,7 @@ ErrorHandler:
         Exit Function
 ErrorHandler:
         Debug.Print(Err.Number & ": " & Err.Description)
-        Resume Next
+        Throw Err.GetException()
 
 
     End Function
@@ -93,14 +94,15 @@ ErrorHandler:
     Public Overloads Function Encrypt(ByVal strStringToEncryption As String, ByVal strPassphrase As String) As String Implements ICEncryption.Encrypt
         On Error GoTo ErrorHandler
 
-        Encrypt = Encrypt(strStringToEncryption)
+        Encrypt = mobjRijndaelEncryption.Encrypt(strStringToEncryption, strPassphrase, mstrSALT_VALUE,
+                               mstrHASH_ALGORITHM, mintPASSWORD_ITERATIONS, mstrINIT_VECTOR, mintKEY_SIZE)
 
         On Error Resume Next
 
         Exit Function
 ErrorHandler:
         Debug.Print(Err.Number & ": " & Err.Description)
-        Resume Next
+        Throw Err.GetException()
 
 
     End Function
@@ -267,7 +269,7 @@ Public Class CGeneric_Encryption_Rijndael
         Exit Function
 ErrorHandler:
         Debug.Print(Err.Number & ": " & Err.Description)
-        Resume Next
+        Throw Err.GetException()
 
     End Function
 
@@ -306,7 +308,7 @@ ErrorHandler:
         Exit Function
 ErrorHandler:
         Debug.Print(Err.Number & ": " & Err.Description)
-        Resume Next
+        Throw Err.GetException()
     End Function
 
 End Class

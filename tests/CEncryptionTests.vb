@@ -22,7 +22,9 @@ Public Class CEncryptionTests
         Dim com As ICEncryption = New CEncryption()
         Dim cipher As String = com.Encrypt("secret text", "passphrase")
         Assert.NotEqual("secret text", cipher)
+        Assert.NotEqual(New CEncryption().Encrypt("secret text"), cipher)
         Assert.Equal("secret text", com.Decrypt(cipher, "passphrase"))
+        Assert.ThrowsAny(Of Exception)(Function() com.Encrypt("secret text", Nothing))
     End Sub
 
     <Fact>
@@ -37,12 +39,13 @@ Public Class CEncryptionTests
         Dim rijndael As New CGeneric_Encryption_Rijndael()
         Dim cipher As String = rijndael.Encrypt("some text", "pass", "salt value", "SHA1", 5, "0123456789abcdef", 128)
         Assert.Equal("some text", rijndael.Decrypt(cipher, "pass", "salt value", "SHA1", 5, "0123456789abcdef", 128))
-        Assert.NotEqual("some text", rijndael.Decrypt(cipher, "other", "salt value", "SHA1", 5, "0123456789abcdef", 128))
+        Assert.ThrowsAny(Of Exception)(Function() rijndael.Decrypt(cipher, "other", "salt value", "SHA1", 5, "0123456789abcdef", 128))
+        Assert.ThrowsAny(Of Exception)(Function() rijndael.Encrypt("some text", "pass", "salt", "SHA1", 5, "0123456789abcdef", 128))
     End Sub
 
     <Fact>
-    Public Sub DecryptOfTextThatIsNotBase64GivesEmptyString()
-        Assert.True(New CEncryption().Decrypt("not base64!") = "")
+    Public Sub DecryptOfTextThatIsNotACiphertextRaisesAnError()
+        Assert.ThrowsAny(Of FormatException)(Function() New CEncryption().Decrypt("not base64!"))
     End Sub
 
 End Class
