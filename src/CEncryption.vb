@@ -237,7 +237,7 @@ End Class
 
 <ComVisible(False)>
 Public Class CGeneric_Encryption_Rijndael
-    Public Function Decrypt(ByVal strCipherText As String, ByVal strPassPhrase As String, ByVal strSaltValue As String, ByVal strHashAlgorithm As String, ByVal strPasswordIterations As Integer, ByVal strInitVector As String, ByVal intKeySize As Integer) As String
+    Public Function Decrypt(ByVal strCipherText As String, ByVal strPassPhrase As String, ByVal strSaltValue As String, ByVal strHashAlgorithm As String, ByVal intPasswordIterations As Integer, ByVal strInitVector As String, ByVal intKeySize As Integer) As String
         '==============================================================================================
         ' Decrypts specified ciphertext using Rijndael algorithm
         '==============================================================================================
@@ -249,7 +249,7 @@ Public Class CGeneric_Encryption_Rijndael
         saltValueBytes = System.Text.Encoding.ASCII.GetBytes(strSaltValue)
         Dim cipherTextBytes As Byte()
         cipherTextBytes = Convert.FromBase64String(strCipherText)
-        Dim password As Rfc2898DeriveBytes = New Rfc2898DeriveBytes(strPassPhrase, saltValueBytes, strPasswordIterations)
+        Dim password As Rfc2898DeriveBytes = New Rfc2898DeriveBytes(strPassPhrase, saltValueBytes, intPasswordIterations)
         Dim keyBytes As Byte()
         keyBytes = password.GetBytes(CInt(intKeySize / 8))
         Dim symmetricKey As RijndaelManaged = New RijndaelManaged()
