@@ -37,15 +37,12 @@ ErrorHandler:
 
         On Error GoTo ErrorHandler
 
-        Dim strTemp As String
         With mobjRijndaelEncryption
-            strTemp = .Decrypt(strStringToDecrypt, mstrPASSPHRASE, mstrSALT_VALUE,
+            Decrypt = .Decrypt(strStringToDecrypt, mstrPASSPHRASE, mstrSALT_VALUE,
                                mstrHASH_ALGORITHM, mintPASSWORD_ITERATIONS, mstrINIT_VECTOR, mintKEY_SIZE)
         End With
 
         On Error Resume Next
-
-        Decrypt = strTemp
 
         Exit Function
 ErrorHandler:
@@ -73,15 +70,12 @@ ErrorHandler:
 
         On Error GoTo ErrorHandler
 
-        Dim strTemp As String
         With mobjRijndaelEncryption
-            strTemp = .Encrypt(strStringToEncryption, mstrPASSPHRASE, mstrSALT_VALUE,
+            Encrypt = .Encrypt(strStringToEncryption, mstrPASSPHRASE, mstrSALT_VALUE,
                                mstrHASH_ALGORITHM, mintPASSWORD_ITERATIONS, mstrINIT_VECTOR, mintKEY_SIZE)
         End With
 
         On Error Resume Next
-
-        Encrypt = strTemp
 
         Exit Function
 ErrorHandler:
