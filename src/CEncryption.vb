@@ -16,7 +16,7 @@ Public Class CEncryption
     Private Const mstrHASH_ALGORITHM As String = "MD5"           ' can be "MD5"
     Private Const mintPASSWORD_ITERATIONS As Integer = 1              ' can be any number
     Private Const mstrINIT_VECTOR As String = "H6H6f8J2k6V1J9J5"        ' must be 16 bytes
-    Private Const mintKEY_SIZE As Long = 256                ' can be 192 or 128
+    Private Const mintKEY_SIZE As Integer = 256             ' can be 192 or 128
     Private Const mlngBLOCK_SIZE As Long = 128           '128
 
     Private mobjRijndaelEncryption As CGeneric_Encryption_Rijndael
